@@ -8,7 +8,8 @@ Namespace GaldeLio.Common5
 
         Private ReadOnly _Source As String
 
-        Public Sub New(ByVal app As Object, ByVal isEnabled As Boolean)
+        ''' <summary>The Boolean and the keys belong to the telemetry services: the stand-in keeps them out and writes every event.</summary>
+        Public Sub New(ByVal app As Object, ByVal serviceOption As Boolean)
             _Source = app.GetType().Name
         End Sub
 
