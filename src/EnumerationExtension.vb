@@ -29,7 +29,7 @@ Public Class EnumerationExtension
     End Sub
 
     Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-        Dim enumValues As Array = [Enum].GetValues(EnumType)
+        Dim enumValues As Array = [Enum].GetValues(If(Nullable.GetUnderlyingType(EnumType), EnumType))
 
         Return (From enumValue As Object In enumValues.Cast(Of Object)()
                 Order By enumValue
@@ -39,7 +39,7 @@ Public Class EnumerationExtension
     End Function
 
     Protected Function GetDescription(enumValue As Object) As String
-        Dim descAttr As DescriptionAttribute = TryCast(EnumType.GetField(enumValue.ToString()).GetCustomAttributes(GetType(DescriptionAttribute), False).FirstOrDefault(), DescriptionAttribute)
+        Dim descAttr As DescriptionAttribute = TryCast(If(Nullable.GetUnderlyingType(EnumType), EnumType).GetField(enumValue.ToString()).GetCustomAttributes(GetType(DescriptionAttribute), False).FirstOrDefault(), DescriptionAttribute)
 
         Return If(descAttr Is Nothing, enumValue.ToString(), descAttr.Description)
     End Function
@@ -66,7 +66,7 @@ Public Class EnumerationExtensionNonNegative
     End Sub
 
     Public Overloads Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-        Dim enumValues As Array = [Enum].GetValues(EnumType)
+        Dim enumValues As Array = [Enum].GetValues(If(Nullable.GetUnderlyingType(EnumType), EnumType))
 
         Return (From enumValue As Object In enumValues.Cast(Of Object)()
                 Where enumValue >= 0

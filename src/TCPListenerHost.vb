@@ -110,7 +110,9 @@ Friend Class TCPListenerHost
                 _Listener = Nothing
             End If
 
-            _ClientConnections.Clear()
+            SyncLock _ClientConnections
+                _ClientConnections.Clear()
+            End SyncLock
 
         Catch ex As Exception
 
@@ -225,7 +227,9 @@ Friend Class TCPListenerHost
                     clientSequence = 0
                 End If
 
-                _ClientConnections.Add(client)
+                SyncLock _ClientConnections
+                    _ClientConnections.Add(client)
+                End SyncLock
                 HandleClientConnection(client, CInt(clientSequence), ct) 'returns immediately
 
             Catch ex As Exception
@@ -244,6 +248,7 @@ Friend Class TCPListenerHost
         Dim eventArgs = New ClientConnectedEventArgs(client, clientSequenceNumber)
 
         Dim strMsgAccumulator As String = ""
+        Dim previousEndedWithCr As Boolean 'the last read's CR already ended its message
 
         Dim receiveTimeout As Task 'this is a timeout delay task
         Dim receiveRead As Task(Of Integer) 'this is a read task
@@ -311,6 +316,8 @@ Friend Class TCPListenerHost
                             'replace/normalize line terminators in case CR and LF are recieved separately
                             'e.g. telnet, hyperterm and some other environments do this
                             If Me.InboundMessageTerminator.Equals(vbCrLf) Then
+                                If previousEndedWithCr AndAlso strMsgAccumulator.StartsWith(vbLf, StringComparison.Ordinal) Then strMsgAccumulator = strMsgAccumulator.Substring(1)
+                                previousEndedWithCr = strMsgAccumulator.EndsWith(vbCr, StringComparison.Ordinal)
                                 strMsgAccumulator = strMsgAccumulator.Replace(vbCrLf, vbCr)
                                 strMsgAccumulator = strMsgAccumulator.Replace(vbLf, vbCr)
                                 strMsgAccumulator = strMsgAccumulator.Replace(vbCr, vbCrLf)
@@ -353,7 +360,9 @@ Friend Class TCPListenerHost
         End Using
 
         Try
-            _ClientConnections.Remove(client)
+            SyncLock _ClientConnections
+                _ClientConnections.Remove(client)
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -393,7 +402,10 @@ Friend Class TCPListenerHost
 
     Public Async Function SendMessageToAll(ByVal message As String) As Task(Of Boolean)
         'first create a snapshot collection of current connections
-        Dim snapshot As List(Of TcpClient) = _ClientConnections.ToList 'copy
+        Dim snapshot As List(Of TcpClient)
+        SyncLock _ClientConnections
+            snapshot = _ClientConnections.ToList 'copy
+        End SyncLock
 
         Dim completionQueue As New ConcurrentQueue(Of TcpClient)
 
@@ -412,7 +424,9 @@ Friend Class TCPListenerHost
         Dim disConnected As TcpClient = Nothing
         While completionQueue.TryDequeue(disConnected)
             Try
-                _ClientConnections.Remove(disConnected)
+                SyncLock _ClientConnections
+                    _ClientConnections.Remove(disConnected)
+                End SyncLock
             Catch ex As Exception
 
             End Try

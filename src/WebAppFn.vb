@@ -20,10 +20,10 @@ Public Module WebAppFn
                     Try
                         _WebAppHost = WebApp.Start(Of StartupWebApp)(url:=applicationUrl)
                     Catch ex As Exception
-                        ___DortaNex.ReportError("attempting to re-request a web listener to allow this application to listen for HTTP requests, although a restart of the application might resolve this issue", hle, False)
+                        ___DortaNex.ReportError("attempting to re-request a web listener to allow this application to listen for HTTP requests, although a restart of the application might resolve this issue", ex, False)
                     End Try
                 Catch ex As Exception
-                    ___DortaNex.ReportError("attempting to request Windows to allow this application to listen for HTTP requests", hle, False)
+                    ___DortaNex.ReportError("attempting to request Windows to allow this application to listen for HTTP requests", ex, False)
                 End Try
             End If
 

@@ -15,8 +15,8 @@ Public Class TCPListenerHostTests
     End Function
 
     ''' <summary>Sends each write with a pause between them and returns the messages raised until the last one expected arrives.</summary>
-    Private Shared Function Receive(expectedCount As Integer, ParamArray writes As String()) As List(Of String)
-        Dim host As New TCPListenerHost(FreePort()) With {.InboundMessageTerminator = vbLf, .ListenIPAddress = IPAddress.Loopback}
+    Private Shared Function Receive(terminator As String, expectedCount As Integer, ParamArray writes As String()) As List(Of String)
+        Dim host As New TCPListenerHost(FreePort()) With {.InboundMessageTerminator = terminator, .ListenIPAddress = IPAddress.Loopback}
         Dim received As New BlockingCollection(Of String)
         AddHandler host.MessagesReceived, Sub(sender, e) e.Messages.ForEach(AddressOf received.Add)
         Assert.True(host.Startup())
@@ -44,17 +44,22 @@ Public Class TCPListenerHostTests
 
     <Fact>
     Public Sub SeveralCommandsInOneWriteArriveAsSeparateMessages()
-        Assert.Equal({"START" & vbCr, "MUTE", "stop"}, Receive(3, "START" & vbCrLf & "MUTE" & vbLf & "stop" & vbLf))
+        Assert.Equal({"START" & vbCr, "MUTE", "stop"}, Receive(vbLf, 3, "START" & vbCrLf & "MUTE" & vbLf & "stop" & vbLf))
     End Sub
 
     <Fact>
     Public Sub CommandSplitOverTwoWritesArrivesWhole()
-        Assert.Equal({"UNMUTE"}, Receive(1, "UNM", "UTE" & vbLf))
+        Assert.Equal({"UNMUTE"}, Receive(vbLf, 1, "UNM", "UTE" & vbLf))
     End Sub
 
     <Fact>
     Public Sub BackspaceRemovesThePreviousCharacter()
-        Assert.Equal({"EXIT"}, Receive(1, "EXZ" & ChrW(8) & "IT" & vbLf))
+        Assert.Equal({"EXIT"}, Receive(vbLf, 1, "EXZ" & ChrW(8) & "IT" & vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub CarriageReturnAndLineFeedInSeparateWritesEndOneMessage()
+        Assert.Equal({"MUTE", "STOP"}, Receive(vbCrLf, 2, "MUTE" & vbCr, vbLf & "STOP" & vbCr, vbLf))
     End Sub
 
     <Fact>
