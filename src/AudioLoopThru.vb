@@ -139,7 +139,7 @@ Public Class AudioLoopThru
                 Me.IsRunning = True
             Catch ex As Exception
                 Shutdown(reason) 'release what was built, so that a later start tries again
-                ___DortaNex.ReportError("starting the audio loop-through", ex, False)
+                ErrorFunctions.ReportError("starting the audio loop-through", ex, False)
             End Try
         End If
     End Sub

@@ -10,7 +10,7 @@ Public Class MainWindow
         ' This call is required by the designer.
         InitializeComponent()
 
-        Me.Title = ___TorvaBex.GetApplicationTitle()
+        Me.Title = ApplicationFunctions.GetApplicationTitle()
         If My.Application._CmdLineSilent Then Me.WindowState = WindowState.Minimized
     End Sub
 

@@ -59,12 +59,12 @@ Public Class SettingsWindow
         Dim newOut As MMDevice = lt.AllWasOutDevices.FirstOrDefault(Function(d) d.ID.Equals(WasOutDeviceID, StringComparison.InvariantCultureIgnoreCase))
 
         If newIn Is Nothing Then
-            MessageBox.Show("You must select a valid Input device!", ___TorvaBex.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            MessageBox.Show("You must select a valid Input device!", ApplicationFunctions.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Exit Sub
         End If
 
         If newOut Is Nothing Then
-            MessageBox.Show("You must select a valid Output device!", ___TorvaBex.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            MessageBox.Show("You must select a valid Output device!", ApplicationFunctions.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Exit Sub
         End If
 
@@ -84,7 +84,7 @@ Public Class SettingsWindow
         sets.BufferSize = Me.BufferSize
         sets.AutoStart = Me.AutoStart
         If sets.EnableHTTP <> Me.EnableHTTP Then
-            MessageBox.Show("You will need to restart this application for changes to the HTTP listener to take effect", ___TorvaBex.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
+            MessageBox.Show("You will need to restart this application for changes to the HTTP listener to take effect", ApplicationFunctions.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
         End If
 
         sets.EnableHTTP = Me.EnableHTTP

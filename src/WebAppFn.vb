@@ -13,22 +13,22 @@ Public Module WebAppFn
         Try
             _WebAppHost = WebApp.Start(Of StartupWebApp)(url:=applicationUrl)
         Catch hle As Exception When TypeOf hle?.InnerException Is HttpListenerException
-            If MessageBox.Show($"There was a problem starting the http listener for http Get commands, most likely due to security restrictions on the local pc.{vbCrLf}{vbCrLf}To correct this, run a Command Prompt 'as Administrator' and enter:{vbCrLf}{vbCrLf}  netsh http add urlacl url={baseUri} user=Everyone{vbCrLf}{vbCrLf}Alternatively, this application can try and run the command for you now - would you like it to try doing this for you?", ___TorvaBex.GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
+            If MessageBox.Show($"There was a problem starting the http listener for http Get commands, most likely due to security restrictions on the local pc.{vbCrLf}{vbCrLf}To correct this, run a Command Prompt 'as Administrator' and enter:{vbCrLf}{vbCrLf}  netsh http add urlacl url={baseUri} user=Everyone{vbCrLf}{vbCrLf}Alternatively, this application can try and run the command for you now - would you like it to try doing this for you?", ApplicationFunctions.GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
                 Try
                     Process.Start(New ProcessStartInfo("netsh.exe", $"http add urlacl url={baseUri} user=Everyone") With {.Verb = "runas"})
                     System.Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
                     Try
                         _WebAppHost = WebApp.Start(Of StartupWebApp)(url:=applicationUrl)
                     Catch ex As Exception
-                        ___DortaNex.ReportError("attempting to re-request a web listener to allow this application to listen for HTTP requests, although a restart of the application might resolve this issue", ex, False)
+                        ErrorFunctions.ReportError("attempting to re-request a web listener to allow this application to listen for HTTP requests, although a restart of the application might resolve this issue", ex, False)
                     End Try
                 Catch ex As Exception
-                    ___DortaNex.ReportError("attempting to request Windows to allow this application to listen for HTTP requests", ex, False)
+                    ErrorFunctions.ReportError("attempting to request Windows to allow this application to listen for HTTP requests", ex, False)
                 End Try
             End If
 
         Catch ex As Exception
-            ___DortaNex.ReportError("starting the HTTP listener to listen for HTTP Get commands", ex, False)
+            ErrorFunctions.ReportError("starting the HTTP listener to listen for HTTP Get commands", ex, False)
         End Try
     End Sub
 

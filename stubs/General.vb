@@ -12,13 +12,13 @@ Namespace GaldeLio
         ''' <summary>True when another instance holds the named mutex; else this instance takes it and keeps it while it runs.</summary>
         Public Shared Function IsApplicationAlreadyRunning(ByVal warnUser As Boolean) As Boolean
             Dim createdNew As Boolean
-            Dim instanceMutex As New Mutex(True, "Local\" & ___TorvaBex.GetApplicationTitle(), createdNew)
+            Dim instanceMutex As New Mutex(True, "Local\" & ApplicationFunctions.GetApplicationTitle(), createdNew)
             If createdNew Then
                 _InstanceMutex = instanceMutex
                 Return False
             End If
             instanceMutex.Dispose()
-            If warnUser Then MessageBox.Show("This application is already running.", ___TorvaBex.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
+            If warnUser Then MessageBox.Show("This application is already running.", ApplicationFunctions.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
             Return True
         End Function
     End Class
@@ -29,7 +29,7 @@ Namespace GaldeLio
         End Sub
     End Class
 
-    Public NotInheritable Class ___TorvaBex
+    Public NotInheritable Class ApplicationFunctions
         ''' <summary>The entry assembly's title, else its name.</summary>
         Public Shared Function GetApplicationTitle() As String
             Dim entry As Assembly = If(Assembly.GetEntryAssembly(), Assembly.GetCallingAssembly())
@@ -38,11 +38,11 @@ Namespace GaldeLio
         End Function
     End Class
 
-    Public NotInheritable Class ___DortaNex
+    Public NotInheritable Class ErrorFunctions
         Public Shared Sub ReportError(ByVal whatWasBeingDone As String, ByVal ex As Exception, ByVal showDetails As Boolean)
             Trace.WriteLine("Error while " & whatWasBeingDone & ": " & ex.ToString())
             MessageBox.Show("There was a problem " & whatWasBeingDone & "." & vbCrLf & vbCrLf & If(showDetails, ex.ToString(), ex.Message),
-                            ___TorvaBex.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Error)
+                            ApplicationFunctions.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Error)
         End Sub
     End Class
 
