@@ -30,7 +30,7 @@ Public Class Application
     Private Shared Sub TCPListener_MessagesReceived(ByVal sender As TCPListenerHost, ByVal e As TCPListenerHost.MessagesReceivedEventArgs) Handles TCPListener.MessagesReceived
         Dim Message As String
         For Each MessageTemp In e?.Messages
-            Message = MessageTemp.Replace(Chr(13), "").ToUpper
+            Message = MessageTemp.Replace(vbCr, "").ToUpper
             Select Case Message
                 Case "START"
                     DispatchService.Invoke(Sub()

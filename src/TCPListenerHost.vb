@@ -302,7 +302,7 @@ Friend Class TCPListenerHost
                             strMsgAccumulator &= newString
 
                             'delete backspaced chars from the string
-                            Dim idx As Integer = strMsgAccumulator.IndexOf(ChrW(8))
+                            Dim idx As Integer = strMsgAccumulator.IndexOf(ControlChars.Back)
                             While idx >= 0
                                 If idx > 0 Then
                                     strMsgAccumulator = strMsgAccumulator.Remove(idx - 1, 2)
@@ -310,7 +310,7 @@ Friend Class TCPListenerHost
                                     strMsgAccumulator = strMsgAccumulator.Substring(1)
                                 End If
 
-                                idx = strMsgAccumulator.IndexOf(ChrW(8))
+                                idx = strMsgAccumulator.IndexOf(ControlChars.Back)
                             End While
 
                             'replace/normalize line terminators in case CR and LF are recieved separately

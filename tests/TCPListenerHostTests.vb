@@ -54,7 +54,7 @@ Public Class TCPListenerHostTests
 
     <Fact>
     Public Sub BackspaceRemovesThePreviousCharacter()
-        Assert.Equal({"EXIT"}, Receive(vbLf, 1, "EXZ" & ChrW(8) & "IT" & vbLf))
+        Assert.Equal({"EXIT"}, Receive(vbLf, 1, "EXZ" & ControlChars.Back & "IT" & vbLf))
     End Sub
 
     <Fact>
