@@ -14,7 +14,8 @@ Public Class EnumerationExtension
 
         Private Set(value As Type)
             If Not (Me._enumType = value) Then
-                If Not If(Nullable.GetUnderlyingType(value), value).IsEnum Then Throw New ArgumentException("Type must be an Enum.")
+                value = If(Nullable.GetUnderlyingType(value), value)
+                If Not value.IsEnum Then Throw New ArgumentException("Type must be an Enum.")
                 Me._enumType = value
             End If
         End Set
@@ -29,7 +30,7 @@ Public Class EnumerationExtension
     End Sub
 
     Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-        Dim enumValues As Array = [Enum].GetValues(If(Nullable.GetUnderlyingType(EnumType), EnumType))
+        Dim enumValues As Array = [Enum].GetValues(EnumType)
 
         Return (From enumValue As Object In enumValues.Cast(Of Object)()
                 Order By enumValue
@@ -39,7 +40,7 @@ Public Class EnumerationExtension
     End Function
 
     Protected Function GetDescription(enumValue As Object) As String
-        Dim descAttr As DescriptionAttribute = TryCast(If(Nullable.GetUnderlyingType(EnumType), EnumType).GetField(enumValue.ToString()).GetCustomAttributes(GetType(DescriptionAttribute), False).FirstOrDefault(), DescriptionAttribute)
+        Dim descAttr As DescriptionAttribute = TryCast(EnumType.GetField(enumValue.ToString()).GetCustomAttributes(GetType(DescriptionAttribute), False).FirstOrDefault(), DescriptionAttribute)
 
         Return If(descAttr Is Nothing, enumValue.ToString(), descAttr.Description)
     End Function
@@ -66,7 +67,7 @@ Public Class EnumerationExtensionNonNegative
     End Sub
 
     Public Overloads Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-        Dim enumValues As Array = [Enum].GetValues(If(Nullable.GetUnderlyingType(EnumType), EnumType))
+        Dim enumValues As Array = [Enum].GetValues(EnumType)
 
         Return (From enumValue As Object In enumValues.Cast(Of Object)()
                 Where enumValue >= 0
